@@ -427,7 +427,7 @@ Public Class CSip
 		m_sMessage = "Traite17ItemInformation [1]" & vbCrLf
 		Dim sMessage As String = ""
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
-		Dim sDate As String = Mid(sTrame, 6, 18)
+		Dim sDate As String = Mid(sTrame, 3, 18)
 		Dim sPatronId As String = "" 		' AO
 		Dim sTerminalPassword As String = "" 	' AB
 		Dim sPatronIdentifier As String = "" 	' AC
@@ -435,7 +435,7 @@ Public Class CSip
 		Dim sChecksum As String = "" 	' AZ
 		Dim lSeq As Integer = 99 				' AY
 		m_sMessage = "Traite17ItemInformation [2]" & vbCrLf
-		Dim sFields As String = Mid(sTrame, 24)
+		Dim sFields As String = Mid(sTrame, 21)
 		For Each sField As String In sFields.Split("|"c)
 			If sField.Length < 2 Then Exit For
 			Dim sFieldId As String = sField.Substring(0, 2)
@@ -488,7 +488,7 @@ Public Class CSip
 		m_sMessage = "Traite19ItemStatusUpdate [1]" & vbCrLf
 		Dim sMessage As String = ""
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
-		Dim sDate As String = Mid(sTrame, 6, 18)
+		Dim sDate As String = Mid(sTrame, 3, 18)
 		Dim sInstitutionId As String = "" 	' AO
 		Dim sTerminalPassword As String = "" 	' AB
 		Dim sPatronIdentifier As String = ""
@@ -497,7 +497,7 @@ Public Class CSip
 		Dim sChecksum As String = "" 	' AZ
 		Dim lSeq As Integer = 99 				' AY
 		m_sMessage = "Traite19ItemStatusUpdate [2]" & vbCrLf
-		Dim sFields As String = Mid(sTrame, 24)
+		Dim sFields As String = Mid(sTrame, 21)
 		For Each sField As String In sFields.Split("|"c)
 			If sField.Length < 2 Then Exit For
 			Dim sFieldId As String = sField.Substring(0, 2)
@@ -689,7 +689,7 @@ Public Class CSip
 		Dim sChecksum As String = "" 	' AZ
 		Dim lSeq As Integer = 99 				' AY
 		m_sMessage = "TraiteEndPatronSession [2]" & vbCrLf
-		Dim sFields As String = Mid(sTrame, 24)
+		Dim sFields As String = Mid(sTrame, 21)
 		For Each sField As String In sFields.Split("|"c)
 			If sField.Length < 2 Then Exit For
 			Dim sFieldId As String = sField.Substring(0, 2)

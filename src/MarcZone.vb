@@ -297,7 +297,7 @@ Public Class MarcZone
 				Dim sSsZone As String = sSsZones(iSsZoneIndex)
 				If sSsZone <> "" Then
 					Dim oSsZone As New MarcSousZone
-					oSsZone.Val = sSsZone
+					oSsZone.ValTxt = sSsZone
 					m_xSousZone.Add(oSsZone, oSsZone.Uid)
 				End If
 			Next

@@ -264,9 +264,9 @@ Imports System.Xml
             If PsiType = "PSI-G1" Then
                 Dim Order1 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[1]/NR")
                 Dim Order2 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[2]/NR")
-                ' Any non-empty text from the second Order row lookup means more than one
-                ' order, so no number is returned.
-                If Order2.Length > 0 Then
+                ' A second Order row ("nothing" when there is none) means more than one order,
+                ' so no number is returned.
+                If Order2 <> "nothing" Then
                     Return ""
                 Else
                     Return Order1

@@ -200,16 +200,16 @@ Public Class MarcFichier
             For i As Integer = 1 To Me.Count
                 Dim oZone As MarcNotice = Me.m_xNotice.Item(i)
                 Dim s As String = oZone.ValTxt
-                ' Text form holds one record per line.
+                ' Text form holds one line per field, and a blank line ends each record.
                 sStr += (s + vbNewLine)
             Next i
             Return (sStr)
         End Get
         Set(sStr As String)
             Me.init()
-            ' Splitting on LF alone leaves a CR on CRLF lines; Trim removes it. Trim also strips
-            ' spaces at the ends of a record line, and blank lines are skipped.
-            Dim tSplit As String() = sStr.Split(vbLf)
+            ' Records are separated by the blank line the getter writes, with LF or CRLF; Trim
+            ' strips the line breaks around a record, and empty pieces are skipped.
+            Dim tSplit As String() = System.Text.RegularExpressions.Regex.Split(sStr, "\r?\n[ \t]*\r?\n")
             For Each s In tSplit
                 s = s.Trim()
                 If s <> "" Then

@@ -112,7 +112,9 @@ Module MarcMisc
     '   - > return string without diac
     Public Function DiacToAnsi(ByVal sStr As String) As String
         ' Reverse of AnsiToDiac: an accent char followed by its base letter becomes one accented
-        ' letter, for example "Âe" becomes "é".
+        ' letter, for example "Âe" becomes "é". The Ê that AnsiToDiac writes for ° goes back
+        ' first, so the Ê made from "ÃE" below is kept.
+        sStr = sStr.Replace("Ê", "°")
         sStr = sStr.Replace("ÂA", "Á")
         sStr = sStr.Replace("ÂE", "É")
         sStr = sStr.Replace("ÂI", "Í")
@@ -156,8 +158,6 @@ Module MarcMisc
         sStr = sStr.Replace("Èo", "ö")
         sStr = sStr.Replace("Èu", "ü")
         sStr = sStr.Replace("Ðc", "ç")
-
-        sStr = sStr.Replace("Ê", "°")
 
         Return sStr
     End Function
