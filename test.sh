@@ -12,7 +12,7 @@ unshare --net bash -c '
   ip link set lo up
   Xvfb :99 -nolisten tcp >/dev/null 2>&1 & xvfb=$!
   sleep 1
-  DISPLAY=:99 mono "$XUNIT" bin/PelderenTests.dll -noshadow -parallel none | tee bin/tests.log
+  DISPLAY=:99 timeout 900 mono "$XUNIT" bin/PelderenTests.dll -noshadow -parallel none | tee bin/tests.log
   rc=$?
   kill $xvfb
   exit $rc'
