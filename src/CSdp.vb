@@ -79,6 +79,14 @@ Public Class CSdp
 	End Function
 
 	''' <summary>
+	''' The "¤-" error that sValeur holds, or "".
+	''' </summary>
+	Private Function Refus(sValeur As String) As String
+		If IsError(sValeur) Then Return sValeur
+		Return ""
+	End Function
+
+	''' <summary>
 	''' The field's value, or "" when the record cannot be read.
 	''' </summary>
 	Private Function Valeur(rs As sdpRsOnce, sFind As String, sChamp As String) As String
@@ -199,8 +207,7 @@ Public Class CSdp
 	End Function
 
 	Public Function Get36EndSessionResponse(sPatronId As String, sInstitutionId As String, sSequenceNumber As String, bErrorDetection As Boolean) As String
-		Dim sRefus As String = m_RsEmprunteur.GetField(sPatronId, "Nom")
-		If Not IsError(sRefus) Then sRefus = ""
+		Dim sRefus As String = Refus(m_RsEmprunteur.GetField(sPatronId, "Nom"))
 		Compte("Fin de session " & sPatronId, sRefus)
 		Return Fin("36" & IIf(sRefus = "", "Y", "N") & DateTransaction() & "AO" & Institution(sInstitutionId) & "|AA" & sPatronId & "|", sSequenceNumber, bErrorDetection)
 	End Function
@@ -215,17 +222,14 @@ Public Class CSdp
 		If Mid(sSummary, 1, 1) = "Y" Then sMessage &= Champs("AS", aReservations)
 		If Mid(sSummary, 2, 1) = "Y" Then sMessage &= Champs("AT", aRetards)
 		If Mid(sSummary, 3, 1) = "Y" Then sMessage &= Champs("AU", aPrets)
-		Dim sRefus As String = m_RsEmprunteur.GetField(sPatronId, "Nom")
-		If Not IsError(sRefus) Then sRefus = ""
-		Compte("Informations lecteur " & sPatronId, sRefus)
+		Compte("Informations lecteur " & sPatronId, Refus(m_RsEmprunteur.GetField(sPatronId, "Nom")))
 		Return Fin(sMessage, sSequenceNumber, bErrorDetection)
 	End Function
 
 	Public Function Get12CheckOut(sItemId As String, sPatronId As String, sInstitutionId As String, sSequenceNumber As String, bErrorDetection As Boolean) As String
 		Dim sRetour As String = ""
 		Dim sRefus As String = EtatEmprunteur(sPatronId)
-		If sRefus = "" Then sRefus = m_RsExemplaire.GetField(sItemId, "EtatDoc")
-		If Not IsError(sRefus) Then sRefus = ""
+		If sRefus = "" Then sRefus = Refus(m_RsExemplaire.GetField(sItemId, "EtatDoc"))
 		If sRefus = "" And SousChampExemplaire(sItemId, "_PRET") <> "A" Then sRefus = "¤-NOT LOANABLE"
 		If sRefus = "" AndAlso EnPret(sItemId) Then sRefus = "¤-ON LOAN"
 		If sRefus = "" Then
@@ -296,10 +300,9 @@ Public Class CSdp
 	End Function
 
 	Public Function Get18ItemInformation(sItemId As String, sInstitutionId As String, sSequenceNumber As String, bErrorDetection As Boolean) As String
-		Dim sRefus As String = m_RsExemplaire.GetField(sItemId, "EtatDoc")
+		Dim sRefus As String = Refus(m_RsExemplaire.GetField(sItemId, "EtatDoc"))
 		Dim sStatut As String = "01"
-		If Not IsError(sRefus) Then
-			sRefus = ""
+		If sRefus = "" Then
 			sStatut = "03"
 			If Valeur(m_RsExemplaire, sItemId, "Reservation") <> "" Then sStatut = "08"
 			If EnPret(sItemId) Then sStatut = "04"
@@ -310,8 +313,7 @@ Public Class CSdp
 	End Function
 
 	Public Function Get20ItemStatusUpdateResponse(sItemId As String, sSequenceNumber As String, bErrorDetection As Boolean) As String
-		Dim sRefus As String = m_RsExemplaire.GetField(sItemId, "Titre")
-		If Not IsError(sRefus) Then sRefus = ""
+		Dim sRefus As String = Refus(m_RsExemplaire.GetField(sItemId, "Titre"))
 		Compte("Mise à jour exemplaire " & sItemId, sRefus)
 		Return Fin("20" & "0" & DateTransaction() & "AB" & sItemId & "|AJ" & Valeur(m_RsExemplaire, sItemId, "Titre") & "|", sSequenceNumber, bErrorDetection)
 	End Function
