@@ -1,7 +1,7 @@
 /* Stand-in for an installed IFilter: a filter library for plain UTF-8 text files (.txt), with
  * DllGetClassObject, a class factory and one filter object that answers IFilter and IPersistFile.
  * GetText writes one byte per character (Latin-1, '?' above U+00FF), as Mono hands the buffer
- * over; see shared notes on text extraction. */
+ * over. */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
