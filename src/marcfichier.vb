@@ -92,7 +92,7 @@ Public Class MarcFichier
     '   - sZone : String - String of ZoneNotice
     '   > return created Uid
     Public Function Add(sZone As String) As Integer
-        Dim oZone As New MarcZone
+        Dim oZone As New MarcNotice
         oZone.Val = sZone
         ' A duplicate key makes Collection.Add throw, so each Uid may be added once only.
         Me.m_xNotice.Add(Item:=oZone, Key:=oZone.Uid)

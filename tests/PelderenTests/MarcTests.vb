@@ -110,6 +110,17 @@ Public Class MarcTests
     End Sub
 
     <Fact>
+    Public Sub AddAndDelEditRecordsInMemory()
+        Dim oFichier As MarcFichier = Fichier()
+        Dim lUid As Integer = oFichier.Add(oFichier.GetByPos(2).Val)
+        oFichier.Del(oFichier.GetByPos(1).Uid)
+        Assert.Equal(2, oFichier.Count)
+        Assert.Equal("001FRBN000456", oFichier.GetByUid(lUid).GetByPos(1).ValTxt)
+        Dim sSecond As String = g_sTxt.Substring(g_sTxt.IndexOf("001FRBN000456"))
+        Assert.Equal(sSecond & sSecond, oFichier.ValTxt)
+    End Sub
+
+    <Fact>
     Public Sub TitlesFallBackToSettingsAndFillTokens()
         Dim oFichier As MarcFichier = Fichier()
         Assert.Equal("Fichier", oFichier.Title)
