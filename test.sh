@@ -10,9 +10,13 @@ set +e
 unshare --net bash -c '
   set -o pipefail
   ip link set lo up
-  Xvfb :99 -nolisten tcp >/dev/null 2>&1 & xvfb=$!
-  sleep 1
-  DISPLAY=:99 timeout 900 mono "$XUNIT" bin/PelderenTests.dll -noshadow -parallel none | tee bin/tests.log
+  rm -f bin/display
+  Xvfb -displayfd 3 -nolisten tcp 3>bin/display 2>bin/xvfb.log & xvfb=$!
+  until [ -s bin/display ]; do
+    kill -0 $xvfb 2>/dev/null || { cat bin/xvfb.log; exit 1; }
+    sleep 0.1
+  done
+  DISPLAY=:$(cat bin/display) timeout 900 mono "$XUNIT" bin/PelderenTests.dll -noshadow -parallel none | tee bin/tests.log
   rc=$?
   kill $xvfb
   exit $rc'
