@@ -310,7 +310,7 @@ Public Class MarcNotice
             For i As Integer = 1 To Me.Count
                 Dim oZone As MarcZone = m_xZone(i)
                 Dim sZone As String = oZone.ValHtm
-                sVal = vbTab & sVal & sZone & vbNewLine
+                sVal = sVal & vbTab & sZone & vbNewLine
             Next
             Return "<span class=""notice"" id=""u" & Uid & """>" & sVal & "</span>"
         End Get
@@ -361,9 +361,9 @@ Public Class MarcNotice
         Get
             Dim oDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
             ' This is a new document built from ValXml, so edits to the returned node do not reach
-            ' this record. The record element is its child.
+            ' this record. Its record element is returned, the node the setter reads.
             oDoc.LoadXml(ValXml)
-            Return oDoc
+            Return oDoc.DocumentElement
         End Get
         Set(value As System.Xml.XmlNode)
             init()
@@ -717,6 +717,8 @@ Public Class MarcSousZone
             If (sVal.Substring(0, 1) = "$") Then
                 sVal = sVal.Remove(0, 1)
             End If
+            ' "$" alone, like an empty value, leaves code and text empty.
+            If (sVal = String.Empty) Then Exit Property
 
             ' "$aParis" gives code "a" and text "Paris"; the leading "$" is optional.
             Cod = sVal.Substring(0, 1)
@@ -750,7 +752,7 @@ Public Class MarcSousZone
         Get
             Dim oDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
             oDoc.LoadXml(ValXml)
-            Return oDoc
+            Return oDoc.DocumentElement
         End Get
         Set(value As System.Xml.XmlNode)
             init()

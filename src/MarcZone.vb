@@ -393,8 +393,8 @@ Public Class MarcZone
 		Get
 			Dim oXmlDoc As New XmlDocument
 			oXmlDoc.LoadXml(ValXml)
-			' The whole document is returned, not the element.
-			Return oXmlDoc
+			' The element is returned, not its document, so the setter can read it back.
+			Return oXmlDoc.DocumentElement
 		End Get
 		Set(ByVal value As XmlNode)
 			init()

@@ -294,9 +294,9 @@ Public Class MarcFichier
         Get
             Dim oXml As New Xml.XmlDocument
             ' A new document is parsed from the text each time, so changes to the returned node do
-            ' not reach the records.
+            ' not reach the records. Its <records> element is returned, the node the setter reads.
             oXml.LoadXml(Me.ValXml)
-            Return (oXml)
+            Return (oXml.DocumentElement)
         End Get
         Set(oNode As Xml.XmlNode)
             Me.init()

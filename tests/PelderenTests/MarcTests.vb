@@ -121,6 +121,23 @@ Public Class MarcTests
     End Sub
 
     <Fact>
+    Public Sub ValXmlNodeCopiesRecordsFieldsAndSubfields()
+        Dim oFichier As MarcFichier = Fichier()
+        Dim oCopie As New MarcFichier
+        oCopie.ValXmlNode = oFichier.ValXmlNode
+        Assert.Equal(g_sTxt, oCopie.ValTxt)
+        Dim oNotice As New MarcNotice
+        oNotice.ValXmlNode = oFichier.GetByPos(2).ValXmlNode
+        Assert.Equal(oFichier.GetByPos(2).ValTxt, oNotice.ValTxt)
+        Dim oZone As New MarcZone
+        oZone.ValXmlNode = oFichier.GetByPos(1).GetByPos(3).ValXmlNode
+        Assert.Equal("200 1$aLes Misérables$bTexte imprimé$fVictor Hugo", oZone.ValTxt)
+        Dim oSousZone As New MarcSousZone
+        oSousZone.ValXmlNode = oZone.GetByPos(2).ValXmlNode
+        Assert.Equal("$bTexte imprimé", oSousZone.ValTxt)
+    End Sub
+
+    <Fact>
     Public Sub TitlesFallBackToSettingsAndFillTokens()
         Dim oFichier As MarcFichier = Fichier()
         Assert.Equal("Fichier", oFichier.Title)
