@@ -151,7 +151,7 @@ Public Class IFilterLoader
     Private Declare Function FreeLibrary Lib "kernel32.dll" (ByVal hModule As IntPtr) As Boolean
     Private Declare Ansi Function GetProcAddress Lib "kernel32.dll" Alias "GetProcAddress" (ByVal hModule As IntPtr, ByVal procName As String) As IntPtr
 
-    <UnmanagedFunctionPointer(CallingConvention.Cdecl)> _
+    <UnmanagedFunctionPointer(CallingConvention.StdCall)> _
     Public Delegate Function DllGetClassObject (ByRef ClassId As Guid, ByRef InterfaceId As Guid,
                     <MarshalAs(UnmanagedType.Interface)> <Out()> ByRef ppunk As IClassFactory) As Integer
 
@@ -404,10 +404,10 @@ Public Class IFilterReader
                     m_charsLeftFromLastRead = newChars
                 Else
                     m_charsLeftFromLastRead = Nothing
-                    ' Loops again instead of fetching a chunk, because the leftovers may not have
-                    ' filled the request.
-                    Continue While
                 End If
+                ' Loops again instead of fetching a chunk, because the leftovers may not have
+                ' filled the request, and new text must not replace a tail kept for later.
+                Continue While
             End If
 
             If Not m_bCurrentChunkValid Then
@@ -416,6 +416,10 @@ Public Class IFilterReader
                 m_bCurrentChunkValid = ((scResult = IFilterReturnCodes.S_OK) And ((m_currentChunk.flags And CHUNKSTATE.CHUNK_TEXT) <> 0))
                 If scResult = IFilterReturnCodes.FILTER_E_END_OF_CHUNKS Then
                     nDone = nDone + 1
+                ElseIf scResult < 0 And scResult <> IFilterReturnCodes.FILTER_E_EMBEDDING_UNAVAILABLE And scResult <> IFilterReturnCodes.FILTER_E_LINK_UNAVAILABLE Then
+                    ' Any other failure, such as a damaged file, ends the text; an embedding or a
+                    ' link that cannot be read is only skipped.
+                    m_bDone = True
                 End If
                 ' nDone starts at zero on every call, so reading stops only after two
                 ' end-of-chunks results within the same Read.
@@ -454,8 +458,9 @@ Public Class IFilterReader
                     charsRead += cch
                 End If
 
-                ' After the last text of a chunk, the next pass fetches a new chunk.
-                If sc = IFilterReturnCodes.FILTER_S_LAST_TEXT Or sc = IFilterReturnCodes.FILTER_E_NO_MORE_TEXT Then
+                ' After the last text of a chunk, or a failure to read it, the next pass fetches a
+                ' new chunk.
+                If sc = IFilterReturnCodes.FILTER_S_LAST_TEXT Or sc < 0 Then
                     m_bCurrentChunkValid = False
                 End If
             End If

@@ -22,7 +22,13 @@ Public Class SdTi
             Return False
         End If
 
-        sTexte = xReader.ReadToEnd()
+        ' A failed read releases the filter before the error goes on to the caller.
+        Try
+            sTexte = xReader.ReadToEnd()
+        Catch
+            xReader.Dispose()
+            Throw
+        End Try
 
         ' Text after the first NUL character is dropped. Example: "abc" & vbNullChar & "def"
         ' becomes "abc".

@@ -56,13 +56,14 @@ Public Class TextTests
         Assert.Contains("*** Text Erreur : {3}", sLines)
     End Sub
 
-    <Fact>
-    Public Sub ReaderServesASmallBufferAcrossCalls()
-        Dim sText As String = "abcdefghij klmnopqrst uvwxyz 0123"
-        Dim oReader As New IFilterReader(Fichier("court.txt", sText))
+    ''' <summary>
+    ''' Reads the file through an IFilterReader, 10 characters a call, and adds each call's count
+    ''' to aCounts.
+    ''' </summary>
+    Private Function LireParDix(sFile As String, aCounts As List(Of Integer)) As String
+        Dim oReader As New IFilterReader(sFile)
         Dim aBuffer(9) As Char
         Dim sRead As String = ""
-        Dim aCounts As New List(Of Integer)
         Do
             Dim n As Integer = oReader.Read(aBuffer, 0, 10)
             If n = 0 Then Exit Do
@@ -70,8 +71,70 @@ Public Class TextTests
             sRead &= New String(aBuffer, 0, n)
         Loop
         oReader.Close()
-        Assert.Equal(sText, sRead)
+        Return sRead
+    End Function
+
+    <Fact>
+    Public Sub ReaderServesASmallBufferAcrossCalls()
+        Dim sText As String = "abcdefghij klmnopqrst uvwxyz 0123"
+        Dim aCounts As New List(Of Integer)
+        Assert.Equal(sText, LireParDix(Fichier("court.txt", sText), aCounts))
         Assert.Equal({10, 10, 10, 3}, aCounts.ToArray())
+        ' Past the 4096 characters of one GetText, the tail kept between calls is served whole.
+        Dim sLong As String = String.Join(" ", Enumerable.Range(1, 1000).Select(Function(i) "mot" & i))
+        Assert.Equal(sLong, LireParDix(Fichier("long.txt", sLong), New List(Of Integer)))
+    End Sub
+
+    ''' <summary>
+    ''' A filter whose GetChunk gives the codes of m_aChunks in turn, with a text chunk, and whose
+    ''' GetText gives m_iTexte, with the text "a" when that is the last text.
+    ''' </summary>
+    Private Class FiltreEssai
+        Implements IFilter
+        Public m_aChunks As New Queue(Of Integer)
+        Public m_iTexte As Integer = IFilterReturnCodes.FILTER_S_LAST_TEXT
+
+        Public Function Init(grfFlags As IFILTER_INIT, cAttributes As Integer, aAttributes As IntPtr, ByRef pdwFlags As IFILTER_FLAGS) As IFilterReturnCodes Implements IFilter.Init
+            Return IFilterReturnCodes.S_OK
+        End Function
+        Public Function GetChunk(ByRef pStat As STAT_CHUNK) As IFilterReturnCodes Implements IFilter.GetChunk
+            pStat.flags = CHUNKSTATE.CHUNK_TEXT
+            Return If(m_aChunks.Count > 0, m_aChunks.Dequeue(), IFilterReturnCodes.FILTER_E_END_OF_CHUNKS)
+        End Function
+        Public Function GetText(ByRef pcwcBuffer As Integer, awcBuffer() As Char) As IFilterReturnCodes Implements IFilter.GetText
+            awcBuffer(0) = "a"c
+            pcwcBuffer = If(m_iTexte = IFilterReturnCodes.FILTER_S_LAST_TEXT, 1, 0)
+            Return m_iTexte
+        End Function
+        Public Function GetValue(ByRef PropVal As IntPtr) As IFilterReturnCodes Implements IFilter.GetValue
+            Return IFilterReturnCodes.S_OK
+        End Function
+        Public Function BindRegion(ByRef origPos As FILTERREGION, ByRef riid As Guid, ByRef ppunk As Object) As IFilterReturnCodes Implements IFilter.BindRegion
+            Return IFilterReturnCodes.S_OK
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Reads to the end, within 5 seconds, with the reader given a FiltreEssai in place of the
+    ''' filter it found for no file.
+    ''' </summary>
+    Private Function LireAvec(aChunks As Integer(), iTexte As Integer) As String
+        Dim oFiltre As New FiltreEssai With {.m_aChunks = New Queue(Of Integer)(aChunks), .m_iTexte = iTexte}
+        Dim oReader As New IFilterReader(Path.Combine(m_sDir, "absent.txt"))
+        GetType(IFilterReader).GetField("m_filter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(oReader, oFiltre)
+        Dim oLecture As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function() oReader.ReadToEnd())
+        Assert.True(oLecture.Wait(5000))
+        Return oLecture.Result
+    End Function
+
+    <Fact>
+    Public Sub ReaderEndsOnAFailureOfTheFilter()
+        Const E_FAIL As Integer = &H80004005
+        ' A failed GetChunk ends the text, a failed GetText ends its chunk, and an embedding that
+        ' cannot be read is skipped.
+        Assert.Equal("", LireAvec({E_FAIL}, IFilterReturnCodes.FILTER_S_LAST_TEXT))
+        Assert.Equal("", LireAvec({0, 0}, E_FAIL))
+        Assert.Equal("a", LireAvec({IFilterReturnCodes.FILTER_E_EMBEDDING_UNAVAILABLE, 0}, IFilterReturnCodes.FILTER_S_LAST_TEXT))
     End Sub
 
     <Fact>
