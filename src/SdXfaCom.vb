@@ -166,11 +166,12 @@ Imports System.Xml
     ''' </summary>
     Function GetXfaWithoutImage(ByVal sFileName As String) As String
         Try
-            Dim pdfReader As New PdfReader(sFileName)
-            Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
-            If xfa.XfaPresent = False Then Return ""
-            Dim sXml As String = GetXfaWithoutImage(xfa)
-            Return sXml
+            Using pdfReader As New PdfReader(sFileName)
+                Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
+                If xfa.XfaPresent = False Then Return ""
+                Dim sXml As String = GetXfaWithoutImage(xfa)
+                Return sXml
+            End Using
         Catch ex As System.Exception
             Return "erreur #" & ex.Message & ", (GetXfaWithoutImage)"
         End Try
@@ -181,9 +182,10 @@ Imports System.Xml
     ''' </summary>
     Function GetField(ByVal sFileName As String, ByVal sFieldName As String) As String
         Try
-            Dim pdfReader As New PdfReader(sFileName)
-            Dim pdfForm As AcroFields = pdfReader.AcroFields
-            Return FormField(pdfForm, sFieldName)
+            Using pdfReader As New PdfReader(sFileName)
+                Dim pdfForm As AcroFields = pdfReader.AcroFields
+                Return FormField(pdfForm, sFieldName)
+            End Using
         Catch ex As System.Exception
             Return "erreur #" & ex.Message & ", (GetField)"
         End Try
@@ -191,10 +193,11 @@ Imports System.Xml
 
     Function GetFieldXfa(ByVal sFileName As String, ByVal sFieldName As String) As String
         Try
-            Dim pdfReader As New PdfReader(sFileName)
-            Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
-            If xfa.XfaPresent = False Then Return ""
-            Return FormFieldXfa(xfa, sFieldName)
+            Using pdfReader As New PdfReader(sFileName)
+                Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
+                If xfa.XfaPresent = False Then Return ""
+                Return FormFieldXfa(xfa, sFieldName)
+            End Using
         Catch ex As System.Exception
             Return "erreur #" & ex.Message & ", (GetFieldXfa)"
         End Try
@@ -206,41 +209,42 @@ Imports System.Xml
     ''' </summary>
     Function PsiFormStatus(ByVal sFileName As String) As String
         Try
-            Dim pdfReader As New PdfReader(sFileName)
-            Dim pdfForm As AcroFields = pdfReader.AcroFields
-            Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
-            If xfa.XfaPresent = False Then Return "noxfa"
-            Dim sPsiFormStatus As String = ""
-            Dim PsiType As String = FormField(pdfForm, "type")
-            If PsiType = "PSI-G1" Then
-                ' cb[n] uses 1-based XPath positions; unreadable boxes count as unticked.
-                Dim CbY1D As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1/cb[3]", False)
-                Dim CbY1B As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1/cb[1]", False)
-                Dim CbN1C As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1_n2/cb[2]", False)
-                Dim CbN1G As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1_n2/cb[1]", False)
+            Using pdfReader As New PdfReader(sFileName)
+                Dim pdfForm As AcroFields = pdfReader.AcroFields
+                Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
+                If xfa.XfaPresent = False Then Return "noxfa"
+                Dim sPsiFormStatus As String = ""
+                Dim PsiType As String = FormField(pdfForm, "type")
+                If PsiType = "PSI-G1" Then
+                    ' cb[n] uses 1-based XPath positions; unreadable boxes count as unticked.
+                    Dim CbY1D As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1/cb[3]", False)
+                    Dim CbY1B As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1/cb[1]", False)
+                    Dim CbN1C As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1_n2/cb[2]", False)
+                    Dim CbN1G As Boolean = FormFieldXfaBoolean(xfa, "//tab_G1_conclusion/r_content_n1_n2/cb[1]", False)
 
-                If CbY1D Or CbN1C Then
-                    sPsiFormStatus = "FAIL"
-                    ' The acrobat rule seems to be "SUCCESS trumps FAILURE", so we check in order
+                    If CbY1D Or CbN1C Then
+                        sPsiFormStatus = "FAIL"
+                        ' The acrobat rule seems to be "SUCCESS trumps FAILURE", so we check in order
+                    End If
+                    If CbY1B Or CbN1G Then sPsiFormStatus = "PASS"
+
                 End If
-                If CbY1B Or CbN1G Then sPsiFormStatus = "PASS"
+                If PsiType = "PSI-G3" Then
+                    ' Each ticked box overwrites the result, so FAIL beats PENDING, which beats
+                    ' PASS.
+                    Dim Cb7 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[1]", False)
+                    If Cb7 Then sPsiFormStatus = "PASS"
 
-            End If
-            If PsiType = "PSI-G3" Then
-                ' Each ticked box overwrites the result, so FAIL beats PENDING, which beats
-                ' PASS.
-                Dim Cb7 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[1]", False)
-                If Cb7 Then sPsiFormStatus = "PASS"
+                    Dim Cb6 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[2]", False)
+                    If Cb6 Then sPsiFormStatus = "PENDING"
 
-                Dim Cb6 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[2]", False)
-                If Cb6 Then sPsiFormStatus = "PENDING"
+                    Dim Cb4 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[3]", False)
+                    If Cb4 Then sPsiFormStatus = "FAIL"
 
-                Dim Cb4 As Boolean = FormFieldXfaBoolean(xfa, "//tab_G3_conclusion/r_content/cb[3]", False)
-                If Cb4 Then sPsiFormStatus = "FAIL"
+                End If
 
-            End If
-
-            Return sPsiFormStatus
+                Return sPsiFormStatus
+            End Using
         Catch ex As System.Exception
             Return "erreur #" & ex.Message & ", (GetField)"
 
@@ -253,28 +257,28 @@ Imports System.Xml
     ''' </summary>
     Function PsiFormAlonePO(ByVal sFileName As String) As String
         Try
-            Dim pdfReader As New PdfReader(sFileName)
-            Dim pdfForm As AcroFields = pdfReader.AcroFields
-            Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
-            If xfa.XfaPresent = False Then Return "noxfa"
-            ' if alone PO, returns product or order number ; else returns empty string
-            Dim res As String = ""
-            Dim PsiType As String = FormField(pdfForm, "type")
+            Using pdfReader As New PdfReader(sFileName)
+                Dim pdfForm As AcroFields = pdfReader.AcroFields
+                Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
+                If xfa.XfaPresent = False Then Return "noxfa"
+                ' if alone PO, returns product or order number ; else returns empty string
+                Dim res As String = ""
+                Dim PsiType As String = FormField(pdfForm, "type")
 
-            If PsiType = "PSI-G1" Then
-                Dim Order1 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[1]/NR")
-                Dim Order2 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[2]/NR")
-                ' A second Order row ("nothing" when there is none) means more than one order,
-                ' so no number is returned.
-                If Order2 <> "nothing" Then
-                    Return ""
-                Else
-                    Return Order1
+                If PsiType = "PSI-G1" Then
+                    Dim Order1 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[1]/NR")
+                    Dim Order2 As String = FormFieldXfa(xfa, "//tab_G1_products_information/Order[2]/NR")
+                    ' A second Order row ("nothing" when there is none) means more than one order,
+                    ' so no number is returned.
+                    If Order2 <> "nothing" Then
+                        Return ""
+                    Else
+                        Return Order1
+                    End If
                 End If
-            End If
 
-            If PsiType = "PSI-G3" Then Return ""
-
+                If PsiType = "PSI-G3" Then Return ""
+            End Using
         Catch ex As System.Exception
             Return "erreur #" & ex.Message & ", (GetField)"
         End Try
