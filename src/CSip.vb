@@ -77,7 +77,7 @@ Public Class CSip
 		Dim lSeq As Integer = 99			' AY
 		Dim sChecksum As String = ""	' AZ
 		m_sMessage = "Traite09Checkin [2]" & vbCrLf
-		Dim sVariables As String = Mid(sTrame, 22)
+		Dim sVariables As String = Mid(sTrame, 40)
 		For Each sVar As String In sVariables.Split("|"c)
 			If sVar.Length < 2 Then Exit For
 			Dim sVariableName As String = sVar.Substring(0, 2)
@@ -111,8 +111,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -186,8 +186,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -262,8 +262,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -303,7 +303,7 @@ Public Class CSip
 		Dim sChecksum As String = "" 			' AZ
 		Dim lSeq As Integer = 99 				' AY
 		m_sMessage = "TraiteRenew [2]" & vbCrLf
-		Dim sFields As String = Mid(sTrame, 22)
+		Dim sFields As String = Mid(sTrame, 41)
 		For Each sField As String In sFields.Split("|"c)
 			If sField.Length < 2 Then Exit For
 			Dim sFieldId As String = sField.Substring(0, 2)
@@ -337,8 +337,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -403,8 +403,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -464,8 +464,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -527,8 +527,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -591,8 +591,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -654,8 +654,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -719,8 +719,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -783,8 +783,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -852,8 +852,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -933,8 +933,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -990,8 +990,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -1052,8 +1052,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If
@@ -1094,8 +1094,8 @@ Public Class CSip
 		If g_bErrorDetection Then
 			' vérification du checksum éventuel
 			Dim sTrameChecksum As String = ""
-			If sTrame.IndexOf("AZ") >= 1 Then
-				sTrameChecksum = Left(sTrame, sTrame.IndexOf("AZ") + 2)
+			If sTrame.LastIndexOf("AZ") >= 1 Then
+				sTrameChecksum = Left(sTrame, sTrame.LastIndexOf("AZ") + 2)
 			Else
 				Return "Erreur : impossible de lire le checksum."
 			End If

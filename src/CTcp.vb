@@ -33,21 +33,26 @@ Public Class CTcp
 
     Public Function GetMessages() As String
         Dim s As String = ""
-        For Each vEntry As Object In m_qMessage
-            Dim sEntry As String = vEntry.ToString
+        ' The socket callbacks add to the queues from other threads.
+        SyncLock m_qMessage
+            For Each vEntry As Object In m_qMessage
+                Dim sEntry As String = vEntry.ToString
 
-            Dim sClass As String = IIf(sEntry.StartsWith("* "), "grand", "petit")
-            s &= "<div class=""" & sClass & """>" & vEntry.ToString & "</div>"
-        Next
+                Dim sClass As String = IIf(sEntry.StartsWith("* "), "grand", "petit")
+                s &= "<div class=""" & sClass & """>" & vEntry.ToString & "</div>"
+            Next
+        End SyncLock
         If s = "" Then Return "Pas de message" & vbNewLine
         Return s
     End Function
 
     Public Function GetTrames() As String
         Dim s As String = ""
-        For Each vEntry As Object In m_qTrame
-            s &= vEntry.ToString
-        Next
+        SyncLock m_qTrame
+            For Each vEntry As Object In m_qTrame
+                s &= vEntry.ToString
+            Next
+        End SyncLock
         If s = "" Then Return "Pas de trame" & vbNewLine
         Return s
     End Function
@@ -82,7 +87,7 @@ Public Class CTcp
         Try
             sStep = "new socket"
             Trace.WriteLine(sStep)
-            m_skListener = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            m_skListener = New Socket(ipAddr.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
             sStep = "bind"
             Trace.WriteLine(sStep)
@@ -114,7 +119,8 @@ Public Class CTcp
             Dim handler As Socket = listener.EndAccept(ar)
             Trace.WriteLine("AcceptCallBack 3")
 
-            Do Until m_bStop
+            ' One client at a time: ReadCallback closes its socket when it leaves.
+            Do Until m_bStop Or Not handler.Connected
                 allDone.Reset()
                 Dim state As New StateObject
                 state.workSocket = handler
@@ -123,6 +129,9 @@ Public Class CTcp
 
                 allDone.WaitOne()
             Loop
+            handler.Close()
+            ' Then the next client is accepted, unless the server stops.
+            If Not m_bStop Then listener.BeginAccept(AddressOf AcceptCallback, listener)
         Catch ex As Exception
             Trace.WriteLine("EXCEPTION AcceptCallback")
         End Try
@@ -140,7 +149,7 @@ Public Class CTcp
         Try
             bytesRead = handler.EndReceive(ar)
         Catch ex As Exception
-            Exit Sub
+            ' A reset connection is ended like a closed one, below.
         End Try
 
         If bytesRead > 0 Then
@@ -154,25 +163,37 @@ Public Class CTcp
                 ' All the data has been read from the 
                 ' client.
 
-                m_qTrame.Enqueue("    " & Format(Now, "hh:mm:ss") & " Reçu : " & content & vbNewLine)
-                Do While m_qTrame.Count > g_iMaxTrame
-                    m_qTrame.Dequeue()
-                Loop
+                SyncLock m_qTrame
+                    m_qTrame.Enqueue("    " & Format(Now, "hh:mm:ss") & " Reçu : " & content & vbNewLine)
+                    Do While m_qTrame.Count > g_iMaxTrame
+                        m_qTrame.Dequeue()
+                    Loop
+                End SyncLock
 
                 Dim sData As String = m_oSip.TraiteMessage(content)
                 If sData <> "" Then
                     Send(handler, sData)
+                Else
+                    ' No answer to send: the next request is awaited at once.
+                    allDone.Set()
                 End If
-                m_qMessage.Enqueue(m_oSip.GetMessage)
-                Do While m_qMessage.Count > g_iMaxMessage
-                    m_qMessage.Dequeue()
-                Loop
+                SyncLock m_qMessage
+                    m_qMessage.Enqueue(m_oSip.GetMessage)
+                    Do While m_qMessage.Count > g_iMaxMessage
+                        m_qMessage.Dequeue()
+                    Loop
+                End SyncLock
 
             Else
                 ' Not all data received. Get more.
                 handler.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0, _
                                      New AsyncCallback(AddressOf ReadCallback), state)
             End If
+        Else
+            ' The client has closed or reset the connection: its socket is released and
+            ' AcceptCallback waits for the next client.
+            handler.Close()
+            allDone.Set()
         End If
     End Sub
 
@@ -182,18 +203,25 @@ Public Class CTcp
         ' Begin sending the data to the remote device.
         skTalk.BeginSend(byteData, 0, byteData.Length, 0, _
                          New AsyncCallback(AddressOf SendCallback), skTalk)
-        m_qTrame.Enqueue("    " & Format(Now, "hh:mm:ss") & " Envoyé : " & sData & vbNewLine)
-        Do While m_qTrame.Count > g_iMaxTrame
-            m_qTrame.Dequeue()
-        Loop
+        SyncLock m_qTrame
+            m_qTrame.Enqueue("    " & Format(Now, "hh:mm:ss") & " Envoyé : " & sData & vbNewLine)
+            Do While m_qTrame.Count > g_iMaxTrame
+                m_qTrame.Dequeue()
+            Loop
+        End SyncLock
 
     End Sub
 
     Private Sub SendCallback(ByVal ar As IAsyncResult)
         ' Retrieve the socket from the state object.
         Dim handler As Socket = CType(ar.AsyncState, Socket)
-        ' Complete sending the data to the remote device.
-        Dim bytesSent As Integer = handler.EndSend(ar)
+        ' Complete sending the data to the remote device. A connection reset meanwhile closes the
+        ' socket, so AcceptCallback moves on to the next client.
+        Try
+            Dim bytesSent As Integer = handler.EndSend(ar)
+        Catch ex As Exception
+            handler.Close()
+        End Try
 
         allDone.Set()
     End Sub 'SendCallback 

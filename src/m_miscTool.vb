@@ -118,7 +118,8 @@ Module m_miscTool
         Dim i As Integer
         For i = 0 To aEntries.Length - 1
             Dim s As String = aEntries(i).Trim
-            If s.Length > 0 Then
+            ' A value given twice is kept once, under its own key.
+            If s.Length > 0 And Not oEntries.Contains(s) Then
                 oEntries.Add(s, s)
             End If
         Next
@@ -150,7 +151,8 @@ Module m_miscTool
                 Dim aSsChp() As String = Split(s, " : ")
                 If aSsChp.Length = 3 Or aSsChp.Length = 2 Then
                     Dim sCodeBarre As String = aSsChp(0).Trim
-                    If sCodeBarre.Length > 0 Then
+                    ' A barcode given twice keeps its first entry.
+                    If sCodeBarre.Length > 0 And Not oEntries.Contains(sCodeBarre) Then
                         ' Définition du sous-champ
                         Dim oSsChp As New Collection
                         oSsChp.Add(aSsChp(0), "_CODE")
@@ -181,7 +183,8 @@ Module m_miscTool
                 If aSsChp.Length = 2 Then
                     Dim sCentre As String = aSsChp(0).Trim
                     Dim sGroupe As String = aSsChp(1).Trim
-                    If sCentre.Length > 0 And sGroupe.Length > 0 Then
+                    ' A centre given twice keeps its first group.
+                    If sCentre.Length > 0 And sGroupe.Length > 0 And Not oEntries.Contains(sCentre) Then
                         Dim oSsChp As New Collection
                         oSsChp.Add(sCentre, "_CENTRE")
                         oSsChp.Add(sGroupe, "_GROUPE")

@@ -169,24 +169,51 @@ Public Class SipTests
         Assert.Equal("Erreur : impossible de déterminer le N° de séquence (lu x).", m_oSip.TraiteMessage("1720261216    101500AOUL|AB2001|AYxAZ0000" & vbCr))
     End Sub
 
+    ''' <summary>
+    ''' Writes the text to the stream as it is, or with its checksum and CR when it ends with AZ,
+    ''' and gives the answer read.
+    ''' </summary>
+    Private Function Echange(oStream As NetworkStream, sRequest As String) As String
+        If sRequest.EndsWith("AZ") Then sRequest &= m_oSip.BuildChecksum(sRequest) & vbCr
+        oStream.Write(Text.Encoding.ASCII.GetBytes(sRequest), 0, sRequest.Length)
+        Dim aBuffer(1023) As Byte
+        Return Text.Encoding.ASCII.GetString(aBuffer, 0, oStream.Read(aBuffer, 0, aBuffer.Length))
+    End Function
+
     <Fact>
     Public Sub CTcpAnswersOverTheLoopback()
         Dim oTcp As New CTcp
         Assert.True(oTcp.InitConnection(16001, m_sBase, New SdpHost.SdpApplication(m_sBase), "UL", "BUC"))
-        Using oClient As New TcpClient()
-            oClient.Connect(IPAddress.Loopback, 16001)
-            Dim oStream As NetworkStream = oClient.GetStream()
-            Dim aBuffer(1023) As Byte
-            For Each sRequest As String In {"9300CNautomate|COsecret|CPBUC|AY0AZ", "11YN" & g_sDate & g_sDate & "AOUL|AA1002|AB2001|AC|AY1AZ"}
-                sRequest &= m_oSip.BuildChecksum(sRequest) & vbCr
-                oStream.Write(Text.Encoding.ASCII.GetBytes(sRequest), 0, sRequest.Length)
-                Dim sAnswer As String = Text.Encoding.ASCII.GetString(aBuffer, 0, oStream.Read(aBuffer, 0, aBuffer.Length))
-                Assert.Equal(sRequest.Substring(0, 2), Format(CInt(sAnswer.Substring(0, 2)) - 1, "00"))
-            Next
-        End Using
+        ' One client after another: the first closes its connection; the second sends a request
+        ' of unknown type, which has no answer, then resets the connection; the third is served.
+        For iClient As Integer = 1 To 3
+            Using oClient As New TcpClient()
+                oClient.Connect(IPAddress.Loopback, 16001)
+                oClient.ReceiveTimeout = 10000
+                Dim oStream As NetworkStream = oClient.GetStream()
+                Assert.StartsWith("941", Echange(oStream, "9300CNautomate|COsecret|CPBUC|AY0AZ"))
+                If iClient = 1 Then Assert.StartsWith("120", Echange(oStream, "11YN" & g_sDate & g_sDate & "AOUL|AA1002|AB2001|AC|AY1AZ"))
+                If iClient = 2 Then
+                    oStream.Write(Text.Encoding.ASCII.GetBytes("XX" & vbCr), 0, 3)
+                    Threading.SpinWait.SpinUntil(Function() oTcp.GetTrames().Contains("Reçu : XX"), 10000)
+                    Assert.StartsWith("98", Echange(oStream, "9900302.00AY1AZ"))
+                    oClient.Client.LingerState = New LingerOption(True, 0)
+                End If
+            End Using
+        Next
         Assert.Contains("Envoyé : 941AY0AZ", oTcp.GetTrames())
         Assert.Contains("<div class=""grand"">* Prêt 2001 à 1002", oTcp.GetMessages())
         oTcp.FreeConnection()
+    End Sub
+
+    <Fact>
+    Public Sub EntriesKeepAValueGivenTwiceOnce()
+        m_sEntrySeparator = ";"
+        Try
+            Assert.Equal({"BUC", "BUS"}, Entries("BUC;BUS;BUC").Cast(Of String)().ToArray())
+        Finally
+            m_sEntrySeparator = ""
+        End Try
     End Sub
 
     <Fact>
