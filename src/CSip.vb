@@ -64,12 +64,12 @@ Public Class CSip
 	Public Function Traite09Checkin(sTrame As String) As String
 		m_sMessage = "Traite09Checkin [1]" & vbCrLf
 		Dim sMessage As String = ""
-		Dim sResponseType As String = Mid(sTrame, 1, 2)
+		Dim sType As String = Mid(sTrame, 1, 2)
 		Dim sRenewOk As String = Mid(sTrame, 3, 1)
 		Dim sTransDate As String = Mid(sTrame, 4, 18)
 		Dim sItemId As String = ""			' AB
 		Dim sInstitutionId As String = ""	' AO
-		Dim sPath As String = ""			' AC
+		Dim sTerminalPassword As String = ""			' AC
 		Dim sNoBackOk As String = ""		' BI
 		Dim sCurrentLocation As String = "" ' AP
 		Dim sScannedCheckIn As String = ""	' CH
@@ -86,7 +86,7 @@ Public Class CSip
 			If sVariableName = "AP" Then sCurrentLocation = sVariableValue
 			If sVariableName = "AO" Then sInstitutionId = sVariableValue
 			If sVariableName = "AB" Then sItemId = sVariableValue
-			If sVariableName = "AC" Then sPath = sVariableValue
+			If sVariableName = "AC" Then sTerminalPassword = sVariableValue
 			If sVariableName = "CH" Then sScannedCheckIn = sVariableValue
 			If sVariableName = "BI" Then sNoBackOk = sVariableValue
 
@@ -134,7 +134,7 @@ Public Class CSip
 	Public Function Traite11Checkout(sTrame As String) As String
 		m_sMessage = "Traite11Checkout [1]" & vbCrLf
 		Dim sMessage As String = ""
-		Dim sResponseType As String = Mid(sTrame, 1, 2)
+		Dim sType As String = Mid(sTrame, 1, 2)
 		Dim sRenewalPolicy As String = Mid(sTrame, 3, 1)
 		Dim sNoBlock As String = Mid(sTrame, 4, 1)
 		Dim sTransDate As String = Mid(sTrame, 5, 18)
@@ -218,10 +218,10 @@ Public Class CSip
 		Dim sPatronId2 As String = "" 		' BY
 		Dim sInstitutionId As String = "" 	' AO
 		Dim sTitle As String = "" 			' AJ
-		Dim sPath As String = "" 			' AC
+		Dim sTerminalPassword As String = "" 			' AC
 		Dim sExpectedKeyword As String = "" 	' BO
 		Dim sItemId As String = "" 				' AB
-		Dim sPatronBarcode As String = "" 		' AD
+		Dim sPatronPassword As String = "" 		' AD
 		Dim sSequenceNumber As String = ""
 		Dim sChecksum As String = "" 			' AZ
 		Dim lSeq As Integer = 99 				' AY
@@ -236,10 +236,10 @@ Public Class CSip
 			If sFieldId = "BY" Then sPatronId2 = sFieldValue
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
 			If sFieldId = "AA" Then sPatronId = sFieldValue
-			If sFieldId = "AD" Then sPatronBarcode = sFieldValue
+			If sFieldId = "AD" Then sPatronPassword = sFieldValue
 			If sFieldId = "AB" Then sItemId = sFieldValue
 			If sFieldId = "AJ" Then sTitle = sFieldValue
-			If sFieldId = "AC" Then sPath = sFieldValue
+			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
 			If sFieldId = "BO" Then sExpectedKeyword = sFieldValue
 			If g_bErrorDetection Then
 				If sFieldId = "AY" Then
@@ -286,7 +286,7 @@ Public Class CSip
 		m_sMessage = "TraiteRenew [1]" & vbCrLf
 		'29b20140815    114844                AOUL|AA22903667880000|AB3600905502|AC8290|CHbibliotheque automatique|BO|AY3AZE7B
 		Dim sMessage As String = ""
-		Dim sResponseType As String = Mid(sTrame, 1, 2) ' ???
+		Dim sType As String = Mid(sTrame, 1, 2) ' ???
 		Dim sRenewalPolicy As String = Mid(sTrame, 3, 1)
 		Dim sNoBlock As String = Mid(sTrame, 4, 1)
 		Dim sTransDate As String = Mid(sTrame, 5, 18)
@@ -297,7 +297,7 @@ Public Class CSip
 		Dim sExpectedKeyword As String = "" 	' BO
 		Dim sTerminalPassword As String = "" 	' AC
 		Dim sCurrentLocation As String = ""		' CH
-		Dim sPatronIdentifier As String = "" 	' AD
+		Dim sPatronPassword As String = "" 	' AD
 		Dim sTitle As String = ""				' AJ
 		Dim sSequenceNumber As String = ""
 		Dim sChecksum As String = "" 			' AZ
@@ -310,7 +310,7 @@ Public Class CSip
 			Dim sFieldValue As String = sField.Substring(2)
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
 			If sFieldId = "AA" Then sPatronId = sFieldValue
-			If sFieldId = "AD" Then sPatronIdentifier = sFieldValue
+			If sFieldId = "AD" Then sPatronPassword = sFieldValue
 			If sFieldId = "AB" Then sItemId = sFieldValue
 			If sFieldId = "AJ" Then sTitle = sFieldValue
 			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
@@ -365,7 +365,7 @@ Public Class CSip
 		Dim sDate As String = Mid(sTrame, 3, 18)
 		Dim sPatronId As String = "" 		' AA
 		Dim sTerminalPassword As String = "" 	' AC
-		Dim sPatronIdentifier As String = "" 	' AD
+		Dim sPatronPassword As String = "" 	' AD
 		Dim sInstitutionId As String = "" 	' AO
 		Dim sExpectedKeyword As String = "" 	' BO
 		Dim sSequenceNumber As String = ""
@@ -379,7 +379,7 @@ Public Class CSip
 			Dim sFieldValue As String = sField.Substring(2)
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
 			If sFieldId = "AA" Then sPatronId = sFieldValue
-			If sFieldId = "AD" Then sPatronIdentifier = sFieldValue
+			If sFieldId = "AD" Then sPatronPassword = sFieldValue
 			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
 			If sFieldId = "BO" Then sExpectedKeyword = sFieldValue
 			If g_bErrorDetection Then
@@ -428,9 +428,9 @@ Public Class CSip
 		Dim sMessage As String = ""
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
 		Dim sDate As String = Mid(sTrame, 3, 18)
-		Dim sPatronId As String = "" 		' AO
-		Dim sTerminalPassword As String = "" 	' AB
-		Dim sPatronIdentifier As String = "" 	' AC
+		Dim sInstitutionId As String = "" 		' AO
+		Dim sItemId As String = "" 	' AB
+		Dim sTerminalPassword As String = "" 	' AC
 		Dim sSequenceNumber As String = ""
 		Dim sChecksum As String = "" 	' AZ
 		Dim lSeq As Integer = 99 				' AY
@@ -440,9 +440,9 @@ Public Class CSip
 			If sField.Length < 2 Then Exit For
 			Dim sFieldId As String = sField.Substring(0, 2)
 			Dim sFieldValue As String = sField.Substring(2)
-			If sFieldId = "AO" Then sPatronId = sFieldValue
-			If sFieldId = "AB" Then sTerminalPassword = sFieldValue
-			If sFieldId = "AC" Then sPatronIdentifier = sFieldValue
+			If sFieldId = "AO" Then sInstitutionId = sFieldValue
+			If sFieldId = "AB" Then sItemId = sFieldValue
+			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
 			If g_bErrorDetection Then
 				If sFieldId = "AY" Then
 					sSequenceNumber = Mid(sField, 3, 1)
@@ -475,7 +475,7 @@ Public Class CSip
 		End If
 
 		m_sMessage = "Traite17ItemInformation [4]" & vbCrLf
-		If sTerminalPassword <> "" Then sMessage = m_oSdp.Get18ItemInformation(sTerminalPassword, sPatronId, sSequenceNumber, g_bErrorDetection)
+		If sItemId <> "" Then sMessage = m_oSdp.Get18ItemInformation(sItemId, sInstitutionId, sSequenceNumber, g_bErrorDetection)
 		If g_bErrorDetection Then
 			sMessage &= BuildChecksum(sMessage)
 		End If
@@ -490,8 +490,8 @@ Public Class CSip
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
 		Dim sDate As String = Mid(sTrame, 3, 18)
 		Dim sInstitutionId As String = "" 	' AO
-		Dim sTerminalPassword As String = "" 	' AB
-		Dim sPatronIdentifier As String = ""
+		Dim sItemId As String = "" 	' AB
+		Dim sTerminalPassword As String = ""
 		Dim sCurrentLocation As String = ""
 		Dim sSequenceNumber As String = ""
 		Dim sChecksum As String = "" 	' AZ
@@ -503,8 +503,8 @@ Public Class CSip
 			Dim sFieldId As String = sField.Substring(0, 2)
 			Dim sFieldValue As String = sField.Substring(2)
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
-			If sFieldId = "AB" Then sTerminalPassword = sFieldValue
-			If sFieldId = "AC" Then sPatronIdentifier = sFieldValue
+			If sFieldId = "AB" Then sItemId = sFieldValue
+			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
 			If sFieldId = "CH" Then sCurrentLocation = sFieldValue
 			If g_bErrorDetection Then
 				If sFieldId = "AY" Then
@@ -538,7 +538,7 @@ Public Class CSip
 		End If
 
 		m_sMessage = "Traite19ItemStatusUpdate [4]" & vbCrLf
-		If sTerminalPassword <> "" Then sMessage = m_oSdp.Get20ItemStatusUpdateResponse(sTerminalPassword, sSequenceNumber, g_bErrorDetection)
+		If sItemId <> "" Then sMessage = m_oSdp.Get20ItemStatusUpdateResponse(sItemId, sSequenceNumber, g_bErrorDetection)
 		If g_bErrorDetection Then
 			sMessage &= BuildChecksum(sMessage)
 		End If
@@ -746,9 +746,9 @@ Public Class CSip
 		Dim sLanguage As String = Mid(sTrame, 3, 3)
 		Dim sDate As String = Mid(sTrame, 6, 18)
 		Dim sInstitutionId As String = "" 	' AO
-		Dim sTerminalPassword As String = "" 	' AA
-		Dim sPatronIdentifier As String = "" 	' AC
-		Dim sPatronId As String = ""	' AD
+		Dim sPatronId As String = "" 	' AA
+		Dim sTerminalPassword As String = "" 	' AC
+		Dim sPatronPassword As String = ""	' AD
 		Dim sSequenceNumber As String = ""
 		Dim sChecksum As String = "" 	' AZ
 		Dim lSeq As Integer = 99 				' AY
@@ -759,9 +759,9 @@ Public Class CSip
 			Dim sFieldId As String = sField.Substring(0, 2)
 			Dim sFieldValue As String = sField.Substring(2)
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
-			If sFieldId = "AA" Then sTerminalPassword = sFieldValue
-			If sFieldId = "AC" Then sPatronIdentifier = sFieldValue
-			If sFieldId = "AD" Then sPatronId = sFieldValue
+			If sFieldId = "AA" Then sPatronId = sFieldValue
+			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
+			If sFieldId = "AD" Then sPatronPassword = sFieldValue
 			If g_bErrorDetection Then
 				If sFieldId = "AY" Then
 					sSequenceNumber = Mid(sField, 3, 1)
@@ -794,7 +794,7 @@ Public Class CSip
 		End If
 
 		m_sMessage = "Traite23PatronStatus [4]" & vbCrLf
-		If sTerminalPassword <> "" Then sMessage = m_oSdp.Get24PatronStatusResponse(sTerminalPassword, sLanguage, sInstitutionId, sSequenceNumber, g_bErrorDetection)
+		If sPatronId <> "" Then sMessage = m_oSdp.Get24PatronStatusResponse(sPatronId, sLanguage, sInstitutionId, sSequenceNumber, g_bErrorDetection)
 		If g_bErrorDetection Then
 			sMessage &= BuildChecksum(sMessage)
 		End If
@@ -809,11 +809,11 @@ Public Class CSip
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
 		Dim sLanguage As String = Mid(sTrame, 3, 3)
 		Dim sDate As String = Mid(sTrame, 6, 18)
-		Dim sHoldItems As String = Mid(sTrame, 24, 10)
+		Dim sSummary As String = Mid(sTrame, 24, 10)
 		Dim sInstitutionId As String = "" 	' AO
-		Dim sTerminalPassword As String = "" 	' AA
-		Dim sPatronIdentifier As String = ""
-		Dim sHomeLibrary As String = ""
+		Dim sPatronId As String = "" 	' AA
+		Dim sTerminalPassword As String = ""
+		Dim sPatronPassword As String = ""
 		Dim sHoldItemsLimit As String = ""
 		Dim sItemsLimit As String = ""
 		Dim sSequenceNumber As String = ""
@@ -826,9 +826,9 @@ Public Class CSip
 			Dim sFieldId As String = sField.Substring(0, 2)
 			Dim sFieldValue As String = sField.Substring(2)
 			If sFieldId = "AO" Then sInstitutionId = sFieldValue
-			If sFieldId = "AA" Then sTerminalPassword = sFieldValue
-			If sFieldId = "AC" Then sPatronIdentifier = sFieldValue
-			If sFieldId = "AD" Then sHomeLibrary = sFieldValue
+			If sFieldId = "AA" Then sPatronId = sFieldValue
+			If sFieldId = "AC" Then sTerminalPassword = sFieldValue
+			If sFieldId = "AD" Then sPatronPassword = sFieldValue
 			If sFieldId = "BP" Then sHoldItemsLimit = sFieldValue
 			If sFieldId = "BQ" Then sItemsLimit = sFieldValue
 			If g_bErrorDetection Then
@@ -863,7 +863,7 @@ Public Class CSip
 		End If
 
 		m_sMessage = "Traite63PatronInformation [4]" & vbCrLf
-		If sTerminalPassword <> "" Then sMessage = m_oSdp.Get64PatronInformationResponse(sTerminalPassword, sHoldItems, sHoldItemsLimit, sItemsLimit, sLanguage, sInstitutionId, sSequenceNumber, g_bErrorDetection)
+		If sPatronId <> "" Then sMessage = m_oSdp.Get64PatronInformationResponse(sPatronId, sSummary, sHoldItemsLimit, sItemsLimit, sLanguage, sInstitutionId, sSequenceNumber, g_bErrorDetection)
 		If g_bErrorDetection Then
 			sMessage &= BuildChecksum(sMessage)
 		End If
@@ -883,7 +883,7 @@ Public Class CSip
 		Dim sPaidAmount As String = "" 	' BV
 		Dim sInstitutionId As String = "" 	' AO
 		Dim sPatronId As String = "" 	' AA
-		Dim sPatronIdentifier As String = "" 	' AD
+		Dim sPatronPassword As String = "" 	' AD
 		Dim sTransactionId As String = "" 	' BK
 		Dim sFeeIdentifier As String = "" 	' CG
 		Dim sTerminalPassword As String = "" 	' AC
@@ -906,7 +906,7 @@ Public Class CSip
 				Case "AC"
 					sTerminalPassword = sFieldValue
 				Case "AD"
-					sPatronIdentifier = sFieldValue
+					sPatronPassword = sFieldValue
 				Case "CG"
 					sFeeIdentifier = sFieldValue
 				Case "BK"
@@ -958,8 +958,8 @@ Public Class CSip
 		Dim sMessage As String = ""
 		Dim sType As String = Mid(sTrame, 1, 2) ' ???
 		Dim sStatusCode As String = Mid(sTrame, 3, 1)
-		Dim sVersion As String = Mid(sTrame, 4, 3)
-		Dim sDate As String = Mid(sTrame, 7, 4)
+		Dim sMaxPrintWidth As String = Mid(sTrame, 4, 3)
+		Dim sVersion As String = Mid(sTrame, 7, 4)
 		Dim sSeq As String = ""
 		Dim lSeq As Integer = 99 				' AY
 		Dim sChecksum As String = "" 				' AZ
@@ -1001,7 +1001,7 @@ Public Class CSip
 		End If
 
 		m_sMessage = "Traite99AcsStatus [4]" & vbCrLf
-		sMessage = m_oSdp.Get98AcsStatusResponse(sDate, sSeq, g_bErrorDetection)
+		sMessage = m_oSdp.Get98AcsStatusResponse(sVersion, sSeq, g_bErrorDetection)
 		If g_bErrorDetection Then
 			sMessage &= BuildChecksum(sMessage)
 		End If
