@@ -259,31 +259,31 @@ Public Class IFilterLoader
 
             ' The returned filter runs code from this DLL, so the library must stay loaded while
             ' the filter is in use.
-            Dim m_hDll As IntPtr = LoadLibrary(m_sDll)
-            If m_hDll = IntPtr.Zero Then
+            Dim hDll As IntPtr = LoadLibrary(m_sDll)
+            If hDll = IntPtr.Zero Then
                 Return SetMotif("{8} Impossible de charger la dll """ & m_sDll & """")
             End If
-            Dim m_hSym As IntPtr = GetProcAddress(m_hDll, "DllGetClassObject")
-            If m_hSym = IntPtr.Zero Then
+            Dim hSym As IntPtr = GetProcAddress(hDll, "DllGetClassObject")
+            If hSym = IntPtr.Zero Then
                 Return SetMotif("{9} Impossible de trouver l'adresse de la fonction ""DllGetClassObject()"" dans la dll """ & m_sDll & """")
             End If
             ' DllGetClassObject is called directly rather than through COM activation. Its return
             ' code is ignored, and only a Nothing factory counts as failure.
-            Dim oDllGetClassObject As DllGetClassObject = DirectCast(Marshal.GetDelegateForFunctionPointer(m_hSym, GetType(DllGetClassObject)), DllGetClassObject)
+            Dim oDllGetClassObject As DllGetClassObject = DirectCast(Marshal.GetDelegateForFunctionPointer(hSym, GetType(DllGetClassObject)), DllGetClassObject)
             Dim iClsId As New Guid(m_sPeradreg)
             ' This is the GUID declared on IClassFactory below, so the returned pointer marshals
             ' to that interface.
-            Dim iIFilterId As New Guid("00000001-0000-0000-C000-000000000046")
+            Dim iClassFactoryId As New Guid("00000001-0000-0000-C000-000000000046")
             Dim iclassFactory As IClassFactory = Nothing
-            oDllGetClassObject(iClsId, iIFilterId, iclassFactory)
+            oDllGetClassObject(iClsId, iClassFactoryId, iclassFactory)
             If iclassFactory Is Nothing Then
                 Return SetMotif("{10} Impossible de charger la classFactory avec la """ & m_sDll & """")
             End If
             ' This is the same GUID as in the PersistentAddinsRegistered path; the object created
             ' for it is cast to IFilter.
-            Dim iResult As New Guid("89BCB740-6119-101A-BCB7-00DD010655AF")
+            Dim iIFilterId As New Guid("89BCB740-6119-101A-BCB7-00DD010655AF")
             Dim iFilterObject As Object = Nothing
-            iclassFactory.CreateInstance(Nothing, iResult, iFilterObject)
+            iclassFactory.CreateInstance(Nothing, iIFilterId, iFilterObject)
             If iFilterObject Is Nothing Then
                 Return SetMotif("{11} Impossible d'instancier le OIFILTER avec la """ & m_sDll & """")
             End If
