@@ -6,8 +6,8 @@ Imports System.Text
 
 Public Class StateObject
     Public workSocket As Socket = Nothing
-    Public Const BufferSize As Integer = CInt(1024)
-    Public buffer() As Byte = New Byte(1024) {}
+    Public Const BufferSize As Integer = 1024
+    Public buffer() As Byte = New Byte(BufferSize) {}
     Public sb As New StringBuilder
 End Class
 
@@ -39,7 +39,7 @@ Public Class CTcp
                 Dim sEntry As String = vEntry.ToString
 
                 Dim sClass As String = IIf(sEntry.StartsWith("* "), "grand", "petit")
-                s &= "<div class=""" & sClass & """>" & vEntry.ToString & "</div>"
+                s &= "<div class=""" & sClass & """>" & sEntry & "</div>"
             Next
         End SyncLock
         If s = "" Then Return "Pas de message" & vbNewLine
@@ -58,17 +58,14 @@ Public Class CTcp
     End Function
 
     Public Function CloseConnection() As Boolean
-        Dim sPhase As String = "init"
         If m_skListener Is Nothing Then
             Return True
         End If
         Try
-            sPhase = "Shutdown"
             m_skListener.Shutdown(SocketShutdown.Both)
         Catch ex As Exception
         End Try
         Try
-            sPhase = "Close"
             m_skListener.Close()
 
         Catch ex2 As Exception
@@ -218,7 +215,7 @@ Public Class CTcp
         ' Complete sending the data to the remote device. A connection reset meanwhile closes the
         ' socket, so AcceptCallback moves on to the next client.
         Try
-            Dim bytesSent As Integer = handler.EndSend(ar)
+            handler.EndSend(ar)
         Catch ex As Exception
             handler.Close()
         End Try

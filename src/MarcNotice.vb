@@ -374,15 +374,9 @@ Public Class MarcNotice
             '"<header>5 + 1 + 1 + 6 + " a  m \  ^^ +22 /+23 "</header>"
             Dim xLeader As System.Xml.XmlNode = value.SelectSingleNode("header")
             ' Each leader position is read only when the header is long enough; shorter headers
-            ' leave the remaining positions as they were. Positions 0-4 and 12-16 are read but not
-            ' kept.
+            ' leave the remaining positions as they were. Positions 0-4 and 12-16 are not read.
             If xLeader IsNot Nothing Then
                 Dim sLeader As String = xLeader.InnerXml
-                Dim sStr As String  'ca sert à rien
-
-                If (sLeader.Length > 4) Then
-                    sStr = sLeader.Substring(0, 5)
-                End If
                 If (sLeader.Length > 5) Then
                     m_sPos05_StatutNotice = sLeader.Substring(5, 1)
                 End If
@@ -403,9 +397,6 @@ Public Class MarcNotice
                 End If
                 If (sLeader.Length > 11) Then
                     m_sPos11 = sLeader.Substring(11, 1)
-                End If
-                If (sLeader.Length > 16) Then
-                    sStr = sLeader.Substring(12, 5)
                 End If
                 If (sLeader.Length > 17) Then
                     m_sPos17_NiveauEncodage = sLeader.Substring(17, 1)

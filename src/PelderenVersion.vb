@@ -14,13 +14,11 @@ Public Class PelderenVersion
     Public ReadOnly Property version() As String
         Get
             Dim ex As Exception
-            Dim retVal As String = "init"
 
             Try
                 '
                 '  First get the assembly version
                 '
-                retVal = "Assembly.GetEntryAssembly()"
                 Dim a As System.Reflection.Assembly
 
                 ' The executing assembly is this library, not the COM host that loaded it.
@@ -29,14 +27,12 @@ Public Class PelderenVersion
                 '
                 '  Now get the assembly name
                 '
-                retVal = "GetName()"
                 Dim assblyNm As System.Reflection.AssemblyName
                 assblyNm = a.GetName
 
                 '
                 '  Now get the assembly version
                 '
-                retVal = "Version"
                 Dim ver As System.Version
                 ver = assblyNm.Version
 

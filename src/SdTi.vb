@@ -136,7 +136,6 @@ Err_L0:
     '
     Public Function Version() As String
         Dim xVersion As PelderenVersion = New PelderenVersion
-        Dim sVersion As String = xVersion.version
         Return xVersion.version
 
     End Function

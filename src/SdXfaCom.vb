@@ -262,7 +262,6 @@ Imports System.Xml
                 Dim xfa As New iTextSharp.text.pdf.XfaForm(pdfReader)
                 If xfa.XfaPresent = False Then Return "noxfa"
                 ' if alone PO, returns product or order number ; else returns empty string
-                Dim res As String = ""
                 Dim PsiType As String = FormField(pdfForm, "type")
 
                 If PsiType = "PSI-G1" Then
@@ -288,7 +287,6 @@ Imports System.Xml
     Public Function Version() As String
 
         Dim psdpk As New Pelderen.PelderenVersion()
-        Dim pdfVersion As String = psdpk.version()
         Return psdpk.version()
 
     End Function

@@ -154,10 +154,9 @@ Public Class MarcFichier
         End Get
         Set(sStr As String)
             Me.init()
-            Dim sTemp As String = sStr
             ' Splitting on GS removes the terminator. For "A<GS>B<GS>" the pieces are "A", "B" and
             ' a trailing "".
-            Dim tSplit As String() = sTemp.Split(MarcMisc.g_sIs3)
+            Dim tSplit As String() = sStr.Split(MarcMisc.g_sIs3)
             For Each s In tSplit
                 ' Skips the trailing piece and the empty piece between two GS in a row.
                 If s <> "" Then
