@@ -235,7 +235,7 @@ Public Class MarcNotice
             m_sPos09 = value.Substring(9, 1)
             m_sPos10 = value.Substring(10, 1)
             m_sPos11 = value.Substring(11, 1)
-            Dim sLongRecord As String = value.Substring(12, 5)
+            Dim sBaseAddress As String = value.Substring(12, 5)
             m_sPos17_NiveauEncodage = value.Substring(17, 1)
             m_sPos18_CatalogageDescriptif = value.Substring(18, 1)
             m_sPos19 = value.Substring(19, 1)
@@ -250,7 +250,7 @@ Public Class MarcNotice
             Dim lPosIS2 As Integer = value.IndexOf(MarcMisc.g_sIs2, 24) + 1
             ' On a mismatch the zone list stays empty, while the header positions keep the values
             ' just read.
-            If (Format(lPosIS2, "00000") <> sLongRecord) Then
+            If (Format(lPosIS2, "00000") <> sBaseAddress) Then
                 'Erreur: Etiquette #sEtiq# incompatible
                 Exit Property
             End If
